@@ -1,0 +1,90 @@
+Public Class Counter
+    Public Event Ticked(ByVal amount As Integer)
+    Public Sub Fire(ByVal amount As Integer)
+        RaiseEvent Ticked(amount)
+    End Sub
+End Class
+
+Public Class VsaScriptHostTests
+    Private Shared Function VBHost(ByVal code As String) As VsaScriptHost
+        Dim host As New VsaScriptHost("VB", "test://scripts/", "Scripts")
+        host.scriptSrc = host.scriptSrc + "Module Scripts" + vbCrLf + "End Module" + vbCrLf
+        host.AddCode(code)
+        Return host
+    End Function
+
+    <Fact>
+    Public Sub VBScriptMethodReturnsItsResult()
+        Dim host = VBHost("Public Function Area(ByVal w As Integer, ByVal h As Integer) As Integer" + vbCrLf + "Return w * h" + vbCrLf + "End Function")
+        host.Compile()
+        Assert.Equal(42, host.Invoke("Scripts", "Area", New Object() {6, 7}))
+    End Sub
+
+    <Fact>
+    Public Sub JScriptNetScriptMethodReturnsItsResult()
+        Dim host As New VsaScriptHost("JScript.NET", "test://scripts/", "Scripts")
+        host.AddCode("namespace Scripts { public class Scripts { public static string Greet(string who) { return String.Concat(""hello "", who); } } }")
+        host.Compile()
+        Assert.Equal("hello you", host.Invoke("Scripts", "Greet", New Object() {"you"}))
+    End Sub
+
+    <Fact>
+    Public Sub ScriptHandlesTheEventsOfAHostObject()
+        Dim host = VBHost("Public Total As Integer" + vbCrLf +
+                          "Sub OnTicked(ByVal amount As Integer) Handles counter.Ticked" + vbCrLf + "Total += amount" + vbCrLf + "End Sub" + vbCrLf +
+                          "Public Function Read() As Integer" + vbCrLf + "Return Total" + vbCrLf + "End Function")
+        Dim counter As Object = New Counter()
+        host.AddObject("counter", "ScriptingTests.Counter", counter, GetType(Counter).Assembly.Location)
+        host.Compile()
+        CType(counter, Counter).Fire(5)
+        CType(counter, Counter).Fire(3)
+        Assert.Equal(8, host.Invoke("Scripts", "Read", New Object() {}))
+    End Sub
+
+    <Fact>
+    Public Sub CompiledScriptCanBeInspected()
+        Dim host = VBHost("Public Function One() As Integer" + vbCrLf + "Return 1" + vbCrLf + "End Function")
+        host.Compile()
+        Assert.Contains("One", host.Procedures.Select(Function(m) m.Name))
+        Assert.Equal(New String() {"scriptcode"}, host.Modules)
+        Assert.NotNull(host.CompiledAssembly.GetType("Scripts.Scripts"))
+        Assert.Equal("MZ", Text.Encoding.ASCII.GetString(host.CompiledState, 0, 2))
+    End Sub
+
+    <Fact>
+    Public Sub CompileErrorIsReportedWithItsLineAndThrows()
+        Dim host = VBHost("Public Function Bad() As Integer" + vbCrLf + "Return undefinedName" + vbCrLf + "End Function")
+        Dim thrown As Exception = Nothing
+        Dim shown = Closing(Sub() thrown = Record.Exception(Sub() host.Compile()))
+        Assert.Equal("Error in compilation", thrown.Message)
+        Dim message = Assert.Single(shown)
+        Assert.StartsWith("Compile Error: ", message)
+        Assert.Contains("undefinedName", message)
+        Assert.EndsWith("on line 4", message)
+    End Sub
+
+    <Fact>
+    Public Sub InvokeFailuresFollowTheHostsRules()
+        Dim host = VBHost("Public Function Boom() As Integer" + vbCrLf + "Throw New InvalidOperationException(""boom"")" + vbCrLf + "End Function")
+        Assert.Equal("Engine isn't running!", Assert.Throws(Of Exception)(Function() host.Invoke("Scripts", "Boom", Nothing)).Message)
+        host.Compile()
+        Assert.Equal("method not found", Assert.Throws(Of Exception)(Function() host.Invoke("Scripts", "Missing", Nothing)).Message)
+        Dim result As Object = 1
+        Dim shown = Closing(Sub() result = host.Invoke("Scripts", "Boom", New Object() {}))
+        Assert.Null(result)
+        Assert.Contains("boom", Assert.Single(shown))
+    End Sub
+
+    <Fact>
+    Public Sub CodeGoesBeforeTheLastEndModuleAndLaterImportsGoAbove()
+        Dim host As New VsaScriptHost("VB", "test://scripts/", "Scripts")
+        host.scriptSrc = host.scriptSrc + "Module Scripts" + vbCrLf + "End Module" + vbCrLf
+        host.AddCode("' first")
+        host.AddCode("' second")
+        host.AddObject("counter", "ScriptingTests.Counter", New Counter(), GetType(Counter).Assembly.Location)
+        Assert.Equal("imports ScriptingTests" + vbCrLf + "imports System" + vbCrLf + "Module Scripts" + vbCrLf +
+                     "' first" + vbCrLf + "' second" + vbCrLf + "End Module" + vbCrLf, host.scriptSrc)
+        Dim bare As New VsaScriptHost("VB", "test://scripts/", "Scripts")
+        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() bare.AddCode("' lost"))
+    End Sub
+End Class
