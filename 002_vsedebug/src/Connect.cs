@@ -65,6 +65,62 @@ namespace vsedebug
             }
         }
 
+        /// <summary>
+        /// Reads the settings, compiles the scripts, makes the four tool windows with a Debug
+        /// toolbar button each (shown on the first Go) and the Settings button, and registers the
+        /// add-in's command.
+        /// </summary>
+        public void OnConnection(object application, Extensibility.ext_ConnectMode connectMode, object addInInst, ref System.Array custom)
+        {
+            applicationObject = (EnvDTE._DTE)application;
+            addInInstance = (EnvDTE.AddIn)addInInst;
+            VSEUtil.ApplicationObject = applicationObject;
+            VSEUtil.VSDebugger = applicationObject.Debugger;
+            Microsoft.Win32.RegistryKey rkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"Software\Microsoft\VisualStudio\7.0\AddIns\vsedebug.Connect");
+            VSEUtil.ReadSettingsFile((string)rkey.GetValue("SatelliteDLLPath") + "Settings.txt");
+            VSEDebugEvaluator.DebugScripts = new VSEDebugScript();
+
+            CommandBar debugbar = ((CommandBars)applicationObject.CommandBars)["Debug"];
+            VSELocals locals = (VSELocals)CreateToolWindow("VSE Locals", "{7C4D7A9B-1F0E-4B7A-9C62-0D5E3A1B2C41}", "vsedebug.VSELocals", out LocalsWindow, out LocalsControl);
+            VSELocals.ControlWindow = LocalsWindow;
+            VSELocals.ControlWindowButton = AddButton(debugbar, "VSE Locals", new _CommandBarButtonEvents_ClickEventHandler(locals.CommandBarButtonClick), false);
+            localsbutton = VSELocals.ControlWindowButton;
+            VSEAutos autos = (VSEAutos)CreateToolWindow("VSE Autos", "{7C4D7A9B-1F0E-4B7A-9C62-0D5E3A1B2C42}", "vsedebug.VSEAutos", out AutosWindow, out AutosControl);
+            VSEAutos.ControlWindow = AutosWindow;
+            VSEAutos.ControlWindowButton = AddButton(debugbar, "VSE Autos", new _CommandBarButtonEvents_ClickEventHandler(autos.CommandBarButtonClick), false);
+            autosbutton = VSEAutos.ControlWindowButton;
+            VSEWatches watches = (VSEWatches)CreateToolWindow("VSE Watches", "{7C4D7A9B-1F0E-4B7A-9C62-0D5E3A1B2C43}", "vsedebug.VSEWatches", out WatchesWindow, out WatchesControl);
+            VSEWatches.ControlWindow = WatchesWindow;
+            VSEWatches.ControlWindowButton = AddButton(debugbar, "VSE Watches", new _CommandBarButtonEvents_ClickEventHandler(watches.CommandBarButtonClick), false);
+            watchesbutton = VSEWatches.ControlWindowButton;
+            VSEThis thiswindow = (VSEThis)CreateToolWindow("VSE This", "{7C4D7A9B-1F0E-4B7A-9C62-0D5E3A1B2C44}", "vsedebug.VSEThis", out ThisWindow, out ThisControl);
+            VSEThis.ControlWindow = ThisWindow;
+            VSEThis.ControlWindowButton = AddButton(debugbar, "VSE This", new _CommandBarButtonEvents_ClickEventHandler(thiswindow.CommandBarButtonClick), false);
+            thisbutton = VSEThis.ControlWindowButton;
+            settingsbutton = AddButton(debugbar, "VSE Settings", new _CommandBarButtonEvents_ClickEventHandler(SettingsButton_Click), true);
+
+            object[] contextGUIDS = new object[] { };
+            applicationObject.Commands.AddNamedCommand(addInInstance, "vsedebug", "vsedebug", "Executes the command for vsedebug", true, 59, ref contextGUIDS, (int)vsCommandStatus.vsCommandStatusSupported + (int)vsCommandStatus.vsCommandStatusEnabled);
+        }
+
+        /// <summary>A tool window holding the user-control host, which holds the add-in's control.</summary>
+        private object CreateToolWindow(string caption, string guid, string classname, out EnvDTE.Window window, out VSUserControlHostLib.IVSUserControlHostCtl control)
+        {
+            object docobj = null;
+            window = applicationObject.Windows.CreateToolWindow(addInInstance, "VSUserControlHost.VSUserControlHostCtl", caption, guid, ref docobj);
+            control = (VSUserControlHostLib.IVSUserControlHostCtl)docobj;
+            return control.HostUserControl(System.Reflection.Assembly.GetExecutingAssembly().Location, classname);
+        }
+
+        private CommandBarButton AddButton(CommandBar bar, string caption, _CommandBarButtonEvents_ClickEventHandler click, bool visible)
+        {
+            CommandBarButton button = (CommandBarButton)bar.Controls.Add(MsoControlType.msoControlButton, System.Type.Missing, System.Type.Missing, System.Type.Missing, true);
+            button.Caption = caption;
+            button.Visible = visible;
+            button.Click += click;
+            return button;
+        }
+
         public void OnDisconnection(Extensibility.ext_DisconnectMode disconnectMode, ref System.Array custom)
 		{
 		}

@@ -41,6 +41,17 @@ namespace vsedebug
 		{
 			// This call is required by the Windows.Forms Designer.
 			InitializeComponent();
+			DebuggerEvents = VSEUtil.ApplicationObject.Events.DebuggerEvents;
+			DebuggerEvents.OnEnterRunMode += new EnvDTE._dispDebuggerEvents_OnEnterRunModeEventHandler(OnEnterRunMode);
+			DebuggerEvents.OnEnterBreakMode += new EnvDTE._dispDebuggerEvents_OnEnterBreakModeEventHandler(OnEnterBreakMode);
+			DebuggerEvents.OnEnterDesignMode += new EnvDTE._dispDebuggerEvents_OnEnterDesignModeEventHandler(OnEnterDesignMode);
+			TimerDelegate = new System.Threading.TimerCallback(OnTimerElapsed);
+			UpdateTimer = new System.Threading.Timer(TimerDelegate, null, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite);
+			// The add-in starts in design mode, so the first Go is a debugger start.
+			DebuggerIsStarting = true;
+			Languages = new ArrayList();
+			CurrentAutosHashTable = new StringDictionary();
+			LoadLanguageInfo();
 		}
 
 		protected override void Dispose( bool disposing )
@@ -240,14 +251,14 @@ namespace vsedebug
         }
         public void OnEnterBreakMode(dbgEventReason reason, ref dbgExecutionAction executionAction)
         {
-            // Delay mode fires the first update at once (due time 0). Immediate mode updates
+            // Delay mode fires the first update at once (due time 0). No Delay (none) updates
             // synchronously. Any other mode only records the caret for later use.
             if (VSEUtil.delaymode == VSEUtil.DelayMode.delay)
             {
                 StartTimer(VSEUtil.UpdateDelay);
                 SetEditPoint();
             }
-            else if (VSEUtil.delaymode == VSEUtil.DelayMode.immediate)
+            else if (VSEUtil.delaymode == VSEUtil.DelayMode.none)
             {
                 StopTimer() ;
                 UpdateVariables();

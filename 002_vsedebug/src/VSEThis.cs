@@ -34,6 +34,20 @@ namespace vsedebug
 		/// Required designer variable.
 		/// </summary>
 		private System.ComponentModel.Container components = null;
+
+		public VSEThis()
+		{
+			InitializeComponent();
+			DebuggerEvents = VSEUtil.ApplicationObject.Events.DebuggerEvents;
+			DebuggerEvents.OnEnterRunMode += new EnvDTE._dispDebuggerEvents_OnEnterRunModeEventHandler(OnEnterRunMode);
+			DebuggerEvents.OnEnterBreakMode += new EnvDTE._dispDebuggerEvents_OnEnterBreakModeEventHandler(OnEnterBreakMode);
+			DebuggerEvents.OnEnterDesignMode += new EnvDTE._dispDebuggerEvents_OnEnterDesignModeEventHandler(OnEnterDesignMode);
+			TimerDelegate = new System.Threading.TimerCallback(OnTimerElapsed);
+			UpdateTimer = new System.Threading.Timer(TimerDelegate, null, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite);
+			// The add-in starts in design mode, so the first Go is a debugger start.
+			DebuggerIsStarting = true;
+		}
+
 		protected override void Dispose( bool disposing )
 		{
 			if( disposing )

@@ -44,6 +44,20 @@ namespace vsedebug
 		
 		System.ComponentModel.Container components;
 
+		public VSEWatches()
+		{
+			InitializeComponent();
+			DebuggerEvents = VSEUtil.ApplicationObject.Events.DebuggerEvents;
+			DebuggerEvents.OnEnterRunMode += new EnvDTE._dispDebuggerEvents_OnEnterRunModeEventHandler(OnEnterRunMode);
+			DebuggerEvents.OnEnterBreakMode += new EnvDTE._dispDebuggerEvents_OnEnterBreakModeEventHandler(OnEnterBreakMode);
+			DebuggerEvents.OnEnterDesignMode += new EnvDTE._dispDebuggerEvents_OnEnterDesignModeEventHandler(OnEnterDesignMode);
+			TimerDelegate = new System.Threading.TimerCallback(OnTimerElapsed);
+			UpdateTimer = new System.Threading.Timer(TimerDelegate, null, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite);
+			// The add-in starts in design mode, so the first Go is a debugger start.
+			DebuggerIsStarting = true;
+			WatchItems = new StringCollection();
+		}
+
 		protected override void Dispose( bool disposing )
 		{
 			if (disposing)
@@ -260,7 +274,7 @@ namespace vsedebug
 			if (VSEUtil.delaymode == VSEUtil.DelayMode.delay)
 				StartTimer(VSEUtil.UpdateDelay);
 
-			else if (VSEUtil.delaymode == VSEUtil.DelayMode.nodelay)
+			else if (VSEUtil.delaymode == VSEUtil.DelayMode.none)
 			{
 				StopTimer();
 				UpdateVariables();
