@@ -17,7 +17,7 @@ Public Class VsaScriptHostTests
     Public Sub VBScriptMethodReturnsItsResult()
         Dim host = VBHost("Public Function Area(ByVal w As Integer, ByVal h As Integer) As Integer" + vbCrLf + "Return w * h" + vbCrLf + "End Function")
         host.Compile()
-        Assert.Equal(42, host.Invoke("Scripts", "Area", New Object() {6, 7}))
+        Assert.Equal(Of Object)(42, host.Invoke("Scripts", "Area", New Object() {6, 7}))
     End Sub
 
     <Fact>
@@ -25,7 +25,7 @@ Public Class VsaScriptHostTests
         Dim host As New VsaScriptHost("JScript.NET", "test://scripts/", "Scripts")
         host.AddCode("namespace Scripts { public class Scripts { public static string Greet(string who) { return String.Concat(""hello "", who); } } }")
         host.Compile()
-        Assert.Equal("hello you", host.Invoke("Scripts", "Greet", New Object() {"you"}))
+        Assert.Equal(Of Object)("hello you", host.Invoke("Scripts", "Greet", New Object() {"you"}))
     End Sub
 
     <Fact>
@@ -38,7 +38,7 @@ Public Class VsaScriptHostTests
         host.Compile()
         CType(counter, Counter).Fire(5)
         CType(counter, Counter).Fire(3)
-        Assert.Equal(8, host.Invoke("Scripts", "Read", New Object() {}))
+        Assert.Equal(Of Object)(8, host.Invoke("Scripts", "Read", New Object() {}))
     End Sub
 
     <Fact>

@@ -148,10 +148,15 @@ namespace Ide
             this.variable = variable;
         }
 
-        /// <summary>A name, then members after '.' or '->' and elements as [n]; "this" is a local like any other.</summary>
+        /// <summary>
+        /// A name, then members after '.' or '->' and elements as [n]; "this" is a local like any
+        /// other, and a name that is no local is looked for among its members.
+        /// </summary>
         public static SessionExpression Find(List<Variable> variables, string text)
         {
-            Variable found = null;
+            Variable found = null, self = variables.FirstOrDefault(v => v.Name == "this");
+            if (self != null)
+                variables = variables.Concat(self.Members).ToList();
             foreach (string part in Regex.Replace(text.Trim(), @"->|\[", m => m.Value == "[" ? ".[" : ".").Split(new[] { '.' }, StringSplitOptions.RemoveEmptyEntries))
             {
                 found = variables.FirstOrDefault(v => v.Name == part.Trim());
