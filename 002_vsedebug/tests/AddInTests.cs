@@ -156,8 +156,10 @@ namespace vsedebug.Tests
 				Assert.Empty(tree.Nodes);
 
 				VSEUtil.delaymode = VSEUtil.DelayMode.none;
+				VSEAutos.ControlWindow.Visible = true;
 				addIn.Go();
 				Assert.Equal("1", tree.Nodes[0].SubItems[0]);
+				Assert.Equal(3, addIn.Tree<VSEAutos>().Nodes.Count);
 
 				VSEUtil.delaymode = VSEUtil.DelayMode.delay;
 				VSEUtil.UpdateDelay = 10;
