@@ -13,17 +13,14 @@ namespace Ide
 {
     public class Dte
     {
-        readonly MainWindow main;
-
         public Dte(MainWindow main, Session session)
         {
-            this.main = main;
             Debugger = new SessionDebugger(session);
             Events = new DteEvents { DebuggerEvents = Debugger.Events };
             CommandBars = new CommandBars();
             Windows = new ToolWindows(main);
             Commands = new NamedCommands(main);
-            ActiveWindow = new SourceWindow(this, session);
+            ActiveWindow = new SourceWindow(Debugger, session);
         }
 
         public SessionDebugger Debugger { get; private set; }
@@ -237,12 +234,12 @@ namespace Ide
     /// <summary>The source editor: its selection is the caret on the current line.</summary>
     public class SourceWindow
     {
-        readonly Dte dte;
+        readonly SessionDebugger debugger;
         readonly Session session;
 
-        public SourceWindow(Dte dte, Session session)
+        public SourceWindow(SessionDebugger debugger, Session session)
         {
-            this.dte = dte;
+            this.debugger = debugger;
             this.session = session;
         }
 
@@ -250,7 +247,7 @@ namespace Ide
 
         public object Selection
         {
-            get { return Forward.Of<TextSelection>(new Caret(new SourcePoint(session, dte.Debugger.Current == null ? 1 : dte.Debugger.Current.Line))); }
+            get { return Forward.Of<TextSelection>(new Caret(new SourcePoint(session, debugger.Current == null ? 1 : debugger.Current.Line))); }
         }
     }
 

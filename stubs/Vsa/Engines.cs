@@ -2,7 +2,6 @@
 // Visual Basic. No JScript.NET compiler is served anywhere, so the JScript engine is a plain
 // stand-in that compiles C#, reading a leading "import X" line as "using X;".
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
 using Microsoft.CodeAnalysis;

@@ -28,7 +28,10 @@ namespace Microsoft.Vsa
         public bool IsRunning { get { return assembly != null; } }
         public Assembly Assembly { get { return assembly; } }
 
-        protected RoslynEngine()
+        // Every engine's references, for the one handler that resolves what a loaded script needs.
+        static readonly List<string> knownPaths = new List<string>();
+
+        static RoslynEngine()
         {
             AppDomain.CurrentDomain.AssemblyResolve += ResolveAssembly;
         }
@@ -131,6 +134,9 @@ namespace Microsoft.Vsa
             if (referencePaths.Any(p => string.Equals(Path.GetFileName(p), Path.GetFileName(path), StringComparison.OrdinalIgnoreCase)))
                 return;
             referencePaths.Add(path);
+            lock (knownPaths)
+                if (!knownPaths.Contains(path))
+                    knownPaths.Add(path);
             if (!File.Exists(path))
                 return;
             var dependencies = new List<string>();
@@ -148,13 +154,15 @@ namespace Microsoft.Vsa
             }
         }
 
-        Assembly ResolveAssembly(object sender, ResolveEventArgs args)
+        static Assembly ResolveAssembly(object sender, ResolveEventArgs args)
         {
             string name = new AssemblyName(args.Name).Name;
             Assembly loaded = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name);
             if (loaded != null)
                 return loaded;
-            string path = referencePaths.FirstOrDefault(p => Path.GetFileNameWithoutExtension(p) == name && File.Exists(p));
+            string path;
+            lock (knownPaths)
+                path = knownPaths.FirstOrDefault(p => Path.GetFileNameWithoutExtension(p) == name && File.Exists(p));
             return path == null ? null : Assembly.LoadFrom(path);
         }
 
