@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Windows.Forms;
 using EnvDTE;
 
 namespace SynapticEffect.Forms
@@ -17,7 +18,7 @@ namespace SynapticEffect.Forms
 			unsupported
 		}
 
-		private TreeListNode parent;
+		private TreeListNodeCollection collection;
 		private bool topLevel;
 
 		public string Text = "";
@@ -70,18 +71,30 @@ namespace SynapticEffect.Forms
 
 		public TreeListNode ParentNode()
 		{
-			return parent;
+			return collection == null ? null : collection.Owner;
 		}
 
-		internal void SetParent(TreeListNode node)
+		/// <summary>The collection this node is in, null once it is taken out.</summary>
+		internal void SetCollection(TreeListNodeCollection nodes)
 		{
-			parent = node;
+			collection = nodes;
+		}
+
+		/// <summary>Nodes below this one changed: tells the collections above, up to the view's.</summary>
+		internal void OnNodesChanged()
+		{
+			if (collection != null)
+				collection.OnChanged();
 		}
 
 		/// <summary>Shown: a top-level node, or one whose parent is open and shown.</summary>
 		public bool IsVisibleRendered
 		{
-			get { return parent == null ? topLevel : parent.IsExpanded && parent.IsVisibleRendered; }
+			get
+			{
+				TreeListNode parent = ParentNode();
+				return parent == null ? topLevel : parent.IsExpanded && parent.IsVisibleRendered;
+			}
 		}
 
 		/// <summary>How many nodes below this one are shown while it is, all levels when deep is true.</summary>
@@ -96,15 +109,23 @@ namespace SynapticEffect.Forms
 		}
 	}
 
-	/// <summary>Child nodes; the indexer gives null past the end, and a node added gets this owner as parent.</summary>
+	/// <summary>
+	/// Child nodes; the indexer gives null past the end, a node added gets this owner as parent,
+	/// and each change is told to the view that holds the nodes.
+	/// </summary>
 	public class TreeListNodeCollection : CollectionBase
 	{
 		private TreeListNode owner;
+
+		/// <summary>Set by the view on its own Nodes: called after each change here or in any node below.</summary>
+		internal MethodInvoker Changed;
 
 		public TreeListNodeCollection(TreeListNode owner)
 		{
 			this.owner = owner;
 		}
+
+		internal TreeListNode Owner { get { return owner; } }
 
 		public TreeListNode this[int index]
 		{
@@ -123,18 +144,33 @@ namespace SynapticEffect.Forms
 
 		protected override void OnInsertComplete(int index, object value)
 		{
-			((TreeListNode)value).SetParent(owner);
+			((TreeListNode)value).SetCollection(this);
+			OnChanged();
 		}
 
 		protected override void OnRemoveComplete(int index, object value)
 		{
-			((TreeListNode)value).SetParent(null);
+			((TreeListNode)value).SetCollection(null);
+			OnChanged();
 		}
 
 		protected override void OnClear()
 		{
 			foreach (TreeListNode node in List)
-				node.SetParent(null);
+				node.SetCollection(null);
+		}
+
+		protected override void OnClearComplete()
+		{
+			OnChanged();
+		}
+
+		internal void OnChanged()
+		{
+			if (Changed != null)
+				Changed();
+			else if (owner != null)
+				owner.OnNodesChanged();
 		}
 	}
 }

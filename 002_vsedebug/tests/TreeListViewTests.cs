@@ -71,5 +71,24 @@ namespace vsedebug.Tests
 			view.Nodes.Remove(second);
 			Assert.Empty(view.SelectedNodes);
 		}
+
+		[Fact]
+		public void AShownViewRedrawsWhenNodesBelowItChange()
+		{
+			var top = new TreeListNode(true) { Text = "s", IsExpanded = true };
+			TreeListView view = View(top);
+			using (var form = new Form())
+			{
+				form.Controls.Add(view);
+				form.Show();
+				Application.DoEvents();
+				int redraws = 0;
+				view.Invalidated += (sender, e) => redraws++;
+				top.Nodes.Add(new TreeListNode("s.a", "int", "a"));
+				Assert.Equal(1, redraws);
+				view.Nodes.Clear();
+				Assert.Equal(2, redraws);
+			}
+		}
 	}
 }
