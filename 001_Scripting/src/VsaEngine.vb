@@ -112,8 +112,8 @@ Public Class VsaScriptHost
         'create the items container
         myItems = myEngine.Items
         'create the script item
-        If Language <> "JScript.NET" Then
-            ' VB code items are created as modules and JScript.NET items without flags.
+        If Language <> "JScript.NET" And Language <> "JScript" Then
+            ' VB code items are created as modules and JScript items without flags.
             myScript = CType(myItems.CreateItem("scriptcode", VsaItemType.Code, VsaItemFlag.Module), IVsaCodeItem)
         Else
             myScript = CType(myItems.CreateItem("scriptcode", VsaItemType.Code, VsaItemFlag.None), IVsaCodeItem)
@@ -126,7 +126,7 @@ Public Class VsaScriptHost
     End Sub
     Public Sub AddCode(ByVal Code As String)
         tempSrc = scriptSrc
-        If Language <> "JScript.NET" Then
+        If Language <> "JScript.NET" And Language <> "JScript" Then
             ' The source must already contain "End Module". New code goes just before its last
             ' occurrence. If it is absent, LastIndexOf gives -1 and Insert throws.
             scriptSrc = tempSrc.Insert(tempSrc.LastIndexOf("End Module"), Code + vbCrLf)
@@ -229,7 +229,7 @@ Public Class VsaScriptHost
         End Try
     End Sub
     Private Sub setupImports(ByVal Type As String)
-        If Language = "VB" Then
+        If Language = "VB" Or Language = "Visual Basic" Then
             ImportsScript = "imports"
         Else
             ImportsScript = "import"

@@ -29,6 +29,19 @@ Public Class VsaScriptHostTests
     End Sub
 
     <Fact>
+    Public Sub EachNameOfALanguageTakesThatLanguagesPath()
+        Dim vb As New VsaScriptHost("Visual Basic", "test://names/", "Calc")
+        vb.scriptSrc = vb.scriptSrc + "Module Calc" + vbCrLf + "End Module" + vbCrLf
+        vb.AddCode("Public Function Neg(ByVal x As Integer) As Integer" + vbCrLf + "Return -x" + vbCrLf + "End Function")
+        Assert.Empty(Closing(AddressOf vb.Compile))
+        Assert.Equal(Of Object)(-9, vb.Invoke("Calc", "Neg", New Object() {9}))
+        Dim js As New VsaScriptHost("JScript", "test://names/", "Calc")
+        js.AddCode("namespace Calc { public class Calc { public static int Three() { return 3; } } }")
+        Assert.Empty(Closing(AddressOf js.Compile))
+        Assert.Equal(Of Object)(3, js.Invoke("Calc", "Three", New Object() {}))
+    End Sub
+
+    <Fact>
     Public Sub ScriptHandlesTheEventsOfAHostObject()
         Dim host = VBHost("Public Total As Integer" + vbCrLf +
                           "Sub OnTicked(ByVal amount As Integer) Handles counter.Ticked" + vbCrLf + "Total += amount" + vbCrLf + "End Sub" + vbCrLf +
