@@ -84,6 +84,8 @@ Public Class VsaScriptHost
             Return debugValue
         End Get
         Set(ByVal Value As Boolean)
+            ' Setting it to True writes the script to a file and maps the source to it.
+            If Value And Not debugValue Then setupDebug(Value)
             debugValue = Value
         End Set
     End Property
@@ -167,19 +169,21 @@ Public Class VsaScriptHost
                 Throw New Exception("Error in compilation")
             End If
         Catch ex As VsaException
+            Throw New Exception("Error in compilation", ex)
         End Try
     End Sub
 
     Public Function Invoke(ByVal ModuleName As String, ByVal MethodName As String, ByVal Arguments() As Object) As Object
         Dim eenum As System.Collections.IEnumerator
         Dim permissions As New System.Security.Permissions.SecurityPermission(System.Security.Permissions.SecurityPermissionFlag.ControlEvidence)
-        ' Reading Assembly.Evidence needs ControlEvidence. The assert lasts until this method
-        ' returns, so it also covers the script method called below.
+        ' Reading Assembly.Evidence needs ControlEvidence. The assert is reverted once the evidence
+        ' is read, so it does not cover the script method called below.
         permissions.Assert()
         If myEngine.IsRunning = False Then
             Throw New Exception("Engine isn't running!")
         End If
         eenum = myEngine.Assembly.Evidence.GetEnumerator
+        System.Security.CodeAccessPermission.RevertAssert()
         Dim fullModuleName As String = myEngine.RootNamespace + "." + ModuleName
         Dim ret As Object = Nothing
         Dim meth As MethodInfo
@@ -226,6 +230,7 @@ Public Class VsaScriptHost
                     Throw (ex)
             End Select
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Private Sub setupImports(ByVal Type As String)
@@ -257,8 +262,8 @@ Public Class VsaScriptHost
             sw.Write(scriptSrc)
             sw.Close()
             fstream.Close()
-            scriptSrc = "#ExternalSource(" + scriptpath + ",1)" + scriptSrc
-            scriptSrc = scriptSrc + "#End ExternalSource"
+            scriptSrc = "#ExternalSource(""" + scriptpath + """,1)" + vbCrLf + scriptSrc
+            scriptSrc = scriptSrc + vbCrLf + "#End ExternalSource" + vbCrLf
 
         End If
     End Sub
@@ -308,5 +313,7 @@ Public Class VsaSite
 
     Public Function OnCompilerError(ByVal [error] As Microsoft.Vsa.IVsaError) As Boolean Implements Microsoft.Vsa.IVsaSite.OnCompilerError
         MsgBox([error].Description + "on line " + CType([error].Line, String), MsgBoxStyle.Exclamation, "Compile Error")
+        ' True asks the engine to go on reporting the other errors.
+        Return True
     End Function
 End Class

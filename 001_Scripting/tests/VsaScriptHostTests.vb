@@ -18,6 +18,13 @@ Public Class VsaScriptHostTests
         Dim host = VBHost("Public Function Area(ByVal w As Integer, ByVal h As Integer) As Integer" + vbCrLf + "Return w * h" + vbCrLf + "End Function")
         host.Compile()
         Assert.Equal(Of Object)(42, host.Invoke("Scripts", "Area", New Object() {6, 7}))
+        Dim debugged = VBHost("Public Function Two() As Integer" + vbCrLf + "Return 2" + vbCrLf + "End Function")
+        Dim source = debugged.scriptSrc
+        debugged.Debug = True
+        Assert.StartsWith("#ExternalSource(", debugged.scriptSrc)
+        Assert.Equal(source, IO.File.ReadAllText(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\scriptpad\script.vb"))
+        Assert.Empty(Closing(AddressOf debugged.Compile))
+        Assert.Equal(Of Object)(2, debugged.Invoke("Scripts", "Two", New Object() {}))
     End Sub
 
     <Fact>
