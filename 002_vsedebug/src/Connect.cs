@@ -61,6 +61,7 @@ namespace vsedebug
                 // SatelliteDLLPath is joined to the file name with no separator, so it must end
                 // with one.
                 string BaseDirectory = (string)rkey.GetValue("SatelliteDLLPath");
+                rkey.Close();
                 VSEUtil.WriteSettingsFile(BaseDirectory + "Settings.txt");
             }
         }
@@ -78,6 +79,7 @@ namespace vsedebug
             VSEUtil.VSDebugger = applicationObject.Debugger;
             Microsoft.Win32.RegistryKey rkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"Software\Microsoft\VisualStudio\7.0\AddIns\vsedebug.Connect");
             VSEUtil.ReadSettingsFile((string)rkey.GetValue("SatelliteDLLPath") + "Settings.txt");
+            rkey.Close();
             VSEDebugEvaluator.DebugScripts = new VSEDebugScript();
 
             CommandBar debugbar = ((CommandBars)applicationObject.CommandBars)["Debug"];

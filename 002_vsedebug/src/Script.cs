@@ -45,6 +45,7 @@ namespace vsedebug
 				return false;
 
 			string vsedebugdllpath = (String)(registry.GetValue("SatelliteDLLPath"));
+			registry.Close();
 
 			scripthost.AddReference("mscorlib", "mscorlib.dll");
 			scripthost.AddReference("EnvDTE", "envdte.dll");

@@ -238,20 +238,23 @@ namespace vsedebug
         
         }
         /// <summary>
-        /// Runs on a thread-pool thread. Outside break mode the tick does nothing and the timer
-        /// keeps running.
+        /// Runs on a thread-pool thread and refreshes on the control's own thread. Outside break
+        /// mode the tick does nothing and the timer keeps running.
         /// </summary>
         public void OnTimerElapsed(Object sender)
         {
             dbgDebugMode currmode = VSEUtil.VSDebugger.CurrentMode;
             if (currmode == dbgDebugMode.dbgBreakMode)
             {
-                this.UpdateVariables();
+                if (InvokeRequired)
+                    BeginInvoke(new MethodInvoker(UpdateVariables));
+                else
+                    this.UpdateVariables();
             }
         }
         public void OnEnterBreakMode(dbgEventReason reason, ref dbgExecutionAction executionAction)
         {
-            // Delay mode fires the first update at once (due time 0). No Delay (none) updates
+            // Delay mode fires the first update after UpdateDelay. No Delay (none) updates
             // synchronously. Any other mode only records the caret for later use.
             if (VSEUtil.delaymode == VSEUtil.DelayMode.delay)
             {
@@ -547,6 +550,7 @@ namespace vsedebug
             // separator.
             Microsoft.Win32.RegistryKey rkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"Software\Microsoft\VisualStudio\7.0\AddIns\vsedebug.Connect");
             string BaseDirectory = (string)rkey.GetValue("SatelliteDLLPath");
+            rkey.Close();
             string line = null;
             string LanguageName = null;
             string ReservedWords = null;
@@ -554,13 +558,15 @@ namespace vsedebug
             string DelimitersWOMemberAccess = null;
             string MemberAccessOperators = null;
 
-            StreamReader file = new StreamReader(BaseDirectory + "LanguageInfo.txt");
             // Each record is a name, the delimiters, the delimiters without member access, and the
             // member-access operators, then reserved-word lines up to a line "00". A record cut
             // off by the end of the file is still added, and reading then stops.
+            using (StreamReader file = new StreamReader(BaseDirectory + "LanguageInfo.txt"))
             while (true)
             {
                 LanguageName = file.ReadLine();
+                if (LanguageName == null)
+                    break;
                 Delimiters = file.ReadLine();
                 DelimitersWOMemberAccess = file.ReadLine();
                 MemberAccessOperators = file.ReadLine();
@@ -587,8 +593,8 @@ namespace vsedebug
         }
         public static void StartTimer(int interval)
         {
-            // A due time of 0 fires the first tick immediately.
-            UpdateTimer.Change(0, interval);
+            // The first tick comes after one interval.
+            UpdateTimer.Change(interval, interval);
         }
         public static void StartTimerInitialDelay(int interval, int initialdelay)
         {

@@ -224,9 +224,9 @@ namespace vsedebug
 					}
 						// There are too many items here, and we don't need to display the division line.
 						// So remove it.
-					else if (tempint < 0)
+					else if (tempint <= 0)
 					{
-						// A division that starts past the end is removed whole. Its count is still
+						// A division that starts at or past the end is removed whole. Its count is still
 						// added so that later divisions are also removed.
 						currentitemcnt += currentdivision.Nodes.Count;
 						parentnode.Nodes.Remove(currentdivision);

@@ -31,6 +31,7 @@ namespace vsedebug
 				return false;
 
 			string scriptpath = (String)(registry.GetValue("SatelliteDLLPath"));
+			registry.Close();
 			// The registry path may or may not end in a separator, so one is added before
 			// appending the scripts folder.
 			if (!scriptpath.EndsWith(@"\"))
@@ -61,6 +62,7 @@ namespace vsedebug
 
 			StreamReader filestream = new StreamReader( filename );
 			readertext = filestream.ReadToEnd();
+			filestream.Close();
 			
 			Script newscript = new Script();
 			if (newscript.LoadScript(readertext))

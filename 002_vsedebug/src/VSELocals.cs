@@ -178,7 +178,7 @@ namespace vsedebug
 			// The tree is rebuilt only when the function or the group size changed. Otherwise
 			// existing nodes are matched by position, so the locals must come in the same order as
 			// when the tree was built.
-			if(StackFrameName!=TempStackFrameName||CurrentElementsPerDivision!=VSEUtil.ElementsPerDivision)
+			if(StackFrameName==null||StackFrameName!=TempStackFrameName||CurrentElementsPerDivision!=VSEUtil.ElementsPerDivision)
 			{
 				VSETree.Nodes.Clear();
 
@@ -220,14 +220,20 @@ namespace vsedebug
 
 
 		/// <summary>
-		/// Runs on a System.Threading.Timer thread-pool thread, and refreshes only in break mode.
+		/// Runs on a System.Threading.Timer thread-pool thread, and refreshes only in break mode, on
+		/// the control's own thread.
 		/// </summary>
 		public void OnTimerElapsed(object sender)
 		{
 			bool isrunning=false;
 			isrunning=(VSEUtil.VSDebugger.CurrentMode==EnvDTE.dbgDebugMode.dbgBreakMode);
 			if(isrunning)
-				UpdateVariables();
+			{
+				if(InvokeRequired)
+					BeginInvoke(new MethodInvoker(UpdateVariables));
+				else
+					UpdateVariables();
+			}
 		}
 
 
@@ -367,8 +373,8 @@ namespace vsedebug
 
 		public static void StartTimer(int interval)
 		{
-			// Due time 0 fires the first tick at once.
-			UpdateTimer.Change(0,interval);
+			// The first tick comes after one interval.
+			UpdateTimer.Change(interval,interval);
 		}
 
 		public static void StartTimerInitialDelay(int interval,int initialdelay)

@@ -197,13 +197,16 @@ namespace vsedebug
 		
 		/// <summary>
 		/// This runs on a thread-pool thread of System.Threading.Timer, and it only refreshes while
-		/// the debugger is paused.
+		/// the debugger is paused, on the control's own thread.
 		/// </summary>
 		public void OnTimerElapsed(object senders)
 		{
 			if(VSEUtil.VSDebugger.CurrentMode == dbgDebugMode.dbgBreakMode)
 			{
-				UpdateVariables();
+				if(InvokeRequired)
+					BeginInvoke(new MethodInvoker(UpdateVariables));
+				else
+					UpdateVariables();
 			}
 		}
 		
@@ -211,8 +214,8 @@ namespace vsedebug
 		{
 			if(VSEUtil.delaymode == VSEUtil.DelayMode.delay)
 			{
-				// A due time of 0 makes the first tick fire at once. UpdateVariables then stops
-				// the timer, so each break gets one timed refresh.
+				// The first tick comes after UpdateDelay. UpdateVariables then stops the timer,
+				// so each break gets one timed refresh.
 				StartTimer(VSEUtil.UpdateDelay);
 			}
 			else if(VSEUtil.delaymode == VSEUtil.DelayMode.none)
@@ -356,7 +359,7 @@ namespace vsedebug
 		
 		public static void StartTimer(int interval)
 		{
-			UpdateTimer.Change(0,interval);
+			UpdateTimer.Change(interval,interval);
 		}
 		
 		public static void StartTimerInitialDelay(int interval,int initialdelay)

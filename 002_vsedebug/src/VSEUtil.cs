@@ -199,7 +199,7 @@ namespace vsedebug
 
 			for(int i=1;i<=exp1.DataMembers.Count;i++)
 			{
-				if(ExpressionsAreEqual(exp1.DataMembers.Item(i).DataMembers,exp2.DataMembers.Item(i).DataMembers,levels-1) == false)
+				if(ExpressionsAreEqual(exp1.DataMembers.Item(i),exp2.DataMembers.Item(i),levels-1) == false)
 				{
 					return false;
 				}

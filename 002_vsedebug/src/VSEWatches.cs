@@ -221,6 +221,7 @@ namespace vsedebug
 				if (!Found)
 				{
 					Node = new TreeListNode(true);
+					Node.Tag = false;
 					VSETree.Nodes.Add(Node);
 
 				}
@@ -233,8 +234,8 @@ namespace vsedebug
 				}
 				catch
 				{ 
-					// A watch whose expression throws keeps its stale mark, so an old node for it
-					// is removed below; a node created this pass has never been tagged.
+					// A watch whose expression throws keeps its stale mark, so its node, old or
+					// created this pass, is removed below.
 					continue;
 				}
 				Node.Tag=true;
@@ -259,17 +260,22 @@ namespace vsedebug
 		#region Event Handlers
 		/// <summary>
 		/// Runs on a thread-pool thread of the System.Threading.Timer, not the UI thread; it
-		/// refreshes only while the debugger is in break mode.
+		/// refreshes only while the debugger is in break mode, on the control's own thread.
 		/// </summary>
 		public void OnTimerElapsed(object sender)
 		{
 			if (VSEUtil.VSDebugger.CurrentMode == dbgDebugMode.dbgBreakMode)
-				UpdateVariables();
+			{
+				if (InvokeRequired)
+					BeginInvoke(new MethodInvoker(UpdateVariables));
+				else
+					UpdateVariables();
+			}
 		}
 
 		public void OnEnterBreakMode(dbgEventReason reason, ref dbgExecutionAction executionAction)
 		{
-			// In delay mode the timer fires immediately (due time 0) and then repeats every
+			// In delay mode the timer fires after UpdateDelay milliseconds and then repeats every
 			// UpdateDelay milliseconds until a refresh stops it.
 			if (VSEUtil.delaymode == VSEUtil.DelayMode.delay)
 				StartTimer(VSEUtil.UpdateDelay);
@@ -445,7 +451,7 @@ private void VSETree_KeyDown(object sender, System.Windows.Forms.KeyEventArgs e)
 
 		public static void StartTimer(int interval)
 		{
-			UpdateTimer.Change(0, interval);
+			UpdateTimer.Change(interval, interval);
 		}
 
 		public static void StartTimerInitialDelay(int interval, int initialdelay)

@@ -161,11 +161,21 @@ namespace vsedebug.Tests
 				Assert.Equal("1", tree.Nodes[0].SubItems[0]);
 				Assert.Equal(3, addIn.Tree<VSEAutos>().Nodes.Count);
 
+				VSEWatches.ControlWindow.Visible = VSEThis.ControlWindow.Visible = true;
+				Dialogs.Answer(() => addIn.Tree<VSEWatches>().ContextMenu.MenuItems[1].PerformClick(),
+					f => { f.Controls.Find("ExpressionTBE", true)[0].Text = "n"; Dialogs.Click(f, "bOk"); });
+				System.Func<string> shown = () => string.Join(" ", new[] { tree, addIn.Tree<VSEAutos>(), addIn.Tree<VSEWatches>() }
+					.Select(t => t.Nodes[0].SubItems[0])) + " " + addIn.Tree<VSEThis>().Nodes.Count;
 				VSEUtil.delaymode = VSEUtil.DelayMode.delay;
-				VSEUtil.UpdateDelay = 10;
+				VSEUtil.UpdateDelay = 500;
 				addIn.Debugger.StepOver(false);
-				Dialogs.Pump(() => tree.Nodes[0].SubItems[0] == "2");
-				Assert.Equal("2", tree.Nodes[0].SubItems[0]);
+				var waited = System.Diagnostics.Stopwatch.StartNew();
+				Dialogs.Pump(() => waited.ElapsedMilliseconds > 250);
+				Assert.Equal("1 1 1 0", shown());
+				System.Threading.Thread.Sleep(500);
+				Assert.Equal("1 1 1 0", shown());
+				Dialogs.Pump(() => shown() == "2 2 2 1");
+				Assert.Equal("2 2 2 1", shown());
 
 				MenuItem collect = tree.ContextMenu.MenuItems[0];
 				collect.PerformClick();

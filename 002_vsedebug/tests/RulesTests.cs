@@ -56,6 +56,16 @@ namespace vsedebug.Tests
 		}
 
 		[Fact]
+		public void ExpressionsCompareTheirMembersAtTheNextLevel()
+		{
+			var first = new Variable { Name = "s", Type = "S", Value = "{...}", Members = { new Variable { Name = "a", Type = "int", Value = "1" } } };
+			var second = new Variable { Name = "s", Type = "S", Value = "{...}", Members = { new Variable { Name = "a", Type = "int", Value = "2" } } };
+			Expression one = Forward.Of<Expression>(new SessionExpression("s", first)), two = Forward.Of<Expression>(new SessionExpression("s", second));
+			Assert.True(VSEUtil.ExpressionsAreEqual(one, two, 1));
+			Assert.False(VSEUtil.ExpressionsAreEqual(one, two, 2));
+		}
+
+		[Fact]
 		public void DivideLabelsEachBlockAndCleanDivideTrimsToTheCount()
 		{
 			VSEUtil.ElementsPerDivision = 10;
