@@ -367,8 +367,8 @@ namespace vsedebug
 
 		public static void StopTimer()
 		{
-			// -1 is Timeout.Infinite: no due time and no period.
-			UpdateTimer.Change(-1,-1);
+			// No due time and no period.
+			UpdateTimer.Change(System.Threading.Timeout.Infinite,System.Threading.Timeout.Infinite);
 		}
 
 		public static void StartTimer(int interval)
@@ -385,7 +385,7 @@ namespace vsedebug
 		public static void SetIntervalNoRestart(int interval)
 		{
 			// Stores the period while staying disabled until a due time is set.
-			UpdateTimer.Change(-1,interval);
+			UpdateTimer.Change(System.Threading.Timeout.Infinite,interval);
 		}
 
 		#endregion

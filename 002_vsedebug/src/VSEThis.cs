@@ -352,9 +352,8 @@ namespace vsedebug
 		
 		public static void StopTimer()
 		{
-			// Passing -1 (Timeout.Infinite) for both the due time and the period disables the
-			// timer without disposing it.
-			UpdateTimer.Change(-1,-1);
+			// An infinite due time and period disable the timer without disposing it.
+			UpdateTimer.Change(Timeout.Infinite,Timeout.Infinite);
 		}
 		
 		public static void StartTimer(int interval)
@@ -369,9 +368,9 @@ namespace vsedebug
 		
 		public static void SetIntervalNoRestart(int interval)
 		{
-			// A due time of -1 stores the new period but leaves the timer stopped until it is
+			// An infinite due time stores the new period but leaves the timer stopped until it is
 			// started again.
-			UpdateTimer.Change(-1,interval);
+			UpdateTimer.Change(Timeout.Infinite,interval);
 		}
 	}
 }

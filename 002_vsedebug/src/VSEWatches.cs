@@ -445,8 +445,8 @@ private void VSETree_KeyDown(object sender, System.Windows.Forms.KeyEventArgs e)
 		#region Timer code
 		public static void StopTimer()
 		{
-			// Due time and period of -1 (Timeout.Infinite) disable the timer.
-			UpdateTimer.Change(-1, -1);
+			// An infinite due time and period disable the timer.
+			UpdateTimer.Change(Timeout.Infinite, Timeout.Infinite);
 		}
 
 		public static void StartTimer(int interval)
@@ -460,9 +460,9 @@ private void VSETree_KeyDown(object sender, System.Windows.Forms.KeyEventArgs e)
 		}
 		public static void SetIntervalNoRestart(int interval)
 		{
-			// Due time -1 keeps the timer stopped while storing the new period for a later
+			// An infinite due time keeps the timer stopped while storing the new period for a later
 			// restart.
-			UpdateTimer.Change(-1, interval);
+			UpdateTimer.Change(Timeout.Infinite, interval);
 		}
 		#endregion
 	}
