@@ -147,7 +147,7 @@ namespace vsedebug
 				{
 					// Only the add-in's own command is reported as supported and enabled; status
 					// for any other name is left unchanged.
-					status = (EnvDTE.vsCommandStatus)EnvDTE.vsCommandStatus.vsCommandStatusSupported|EnvDTE.vsCommandStatus.vsCommandStatusEnabled;
+					status = EnvDTE.vsCommandStatus.vsCommandStatusSupported|EnvDTE.vsCommandStatus.vsCommandStatusEnabled;
 					return;
 				}
 			}

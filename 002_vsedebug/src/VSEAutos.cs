@@ -474,7 +474,7 @@ namespace vsedebug
                 return;
 
             // Top-level nodes are evaluated with a null parent.
-            TreeListNode tln = (TreeListNode)e.NodeChanged.ParentNode();
+            TreeListNode tln = e.NodeChanged.ParentNode();
             if (e.NodeChanged.IsTopLevel)
                 tln = null;
             VSEDebugEvaluator.Evaluate(e.NodeChanged.ExpressionText, e.NodeChanged.ExpressionType, e.NodeChanged.Text, tln, e.NodeChanged, VSEDebugEvaluator.EvaluateAction.expand);

@@ -287,7 +287,7 @@ namespace vsedebug
 			if(!CollectDataMenuItem.Checked)
 				return;
 
-			TreeListNode parentnode=(TreeListNode)e.NodeChanged.ParentNode();
+			TreeListNode parentnode=e.NodeChanged.ParentNode();
 			// Top-level nodes are evaluated with no parent.
 			if(e.NodeChanged.IsTopLevel)
 				parentnode=null;

@@ -274,7 +274,7 @@ namespace vsedebug
 			if(CollectDataMenuItem.Checked == false)
 				return;
 
-			TreeListNode ParentNode = (TreeListNode)e.NodeChanged.ParentNode();
+			TreeListNode ParentNode = e.NodeChanged.ParentNode();
 			
 			if(e.NodeChanged.IsTopLevel)
 			{

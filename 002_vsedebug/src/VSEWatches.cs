@@ -319,7 +319,7 @@ namespace vsedebug
 			if(!CollectDataMenuItem.Checked)
 				return;
 
-			TreeListNode ParentNode = (TreeListNode) e.NodeChanged.ParentNode();
+			TreeListNode ParentNode = e.NodeChanged.ParentNode();
 
 			// Top-level nodes are evaluated with a null parent.
 			if (e.NodeChanged.IsTopLevel)
