@@ -627,10 +627,10 @@ namespace vsedebug
                 }
                 // Whitespace and control characters, both quote marks and backslash always
                 // delimit, whatever the file lists.
-                Delimiters = ((char)0x07).ToString() + (char)0x08 + (char)0x0C + (char)0x0A;
-                Delimiters += ((char)0x0D).ToString() + (char)0x09 + (char)0x0B + (char)0x27 + (char)0x22 + (char)0x5C + delimiters;
-                DelimitersWOMemberAccess = ((char)0x07).ToString() + (char)0x08 + (char)0x0C + (char)0x0A;
-                DelimitersWOMemberAccess += ((char)0x0D).ToString() + (char)0x09 + (char)0x0B + (char)0x27 + (char)0x22 + (char)0x5C + delimiterswomemberaccess;
+                Delimiters = "\a\b\f\n";
+                Delimiters += "\r\t\v'\"\\" + delimiters;
+                DelimitersWOMemberAccess = "\a\b\f\n";
+                DelimitersWOMemberAccess += "\r\t\v'\"\\" + delimiterswomemberaccess;
                 sa = memberaccess.Split(new char[] { ' ', '\n', '\0' });
                 foreach (string s in sa)
                 {
