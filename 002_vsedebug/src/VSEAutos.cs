@@ -450,7 +450,6 @@ namespace vsedebug
         }
         private string GetEvalLines(EditPoint ep)
         {
-            string retval;
             int textstart, textend;
             int line = ep.Line;
 
@@ -463,9 +462,7 @@ namespace vsedebug
                 textend = epEnd.Line;
             else
                 textend = line + VSEUtil.AutosLinesAfter + 1;
-            retval = ep.GetLines(textstart, textend);
-
-            return retval;
+            return ep.GetLines(textstart, textend);
         }
 
         private void VSETree_Expand(object sender, SynapticEffect.Forms.CollapseExpandEventArgs e)

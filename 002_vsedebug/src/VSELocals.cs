@@ -225,9 +225,7 @@ namespace vsedebug
 		/// </summary>
 		public void OnTimerElapsed(object sender)
 		{
-			bool isrunning=false;
-			isrunning=(VSEUtil.VSDebugger.CurrentMode==EnvDTE.dbgDebugMode.dbgBreakMode);
-			if(isrunning)
+			if(VSEUtil.VSDebugger.CurrentMode==EnvDTE.dbgDebugMode.dbgBreakMode)
 			{
 				if(InvokeRequired)
 					BeginInvoke(new MethodInvoker(UpdateVariables));

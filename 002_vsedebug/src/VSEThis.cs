@@ -265,8 +265,7 @@ namespace vsedebug
 		
 		private Expression GetThis()
 		{
-			Expression Loc = VSEUtil.VSDebugger.GetExpression("this", false, -1);
-			return Loc;
+			return VSEUtil.VSDebugger.GetExpression("this", false, -1);
 		}
 
 		private void VSETree_Expand(object sender, SynapticEffect.Forms.CollapseExpandEventArgs e)
