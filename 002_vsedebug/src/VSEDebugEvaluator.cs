@@ -206,7 +206,7 @@ namespace vsedebug
 		public static void CleanDivide(TreeListNode parentnode, int totalitems)
 		{
 			int currentitemcnt = 0;
-			int tempint;
+			int itemsleft;
 			int numremove;
 
 			// A copy is walked because divisions may be removed from the parent while looping.
@@ -215,16 +215,15 @@ namespace vsedebug
 				// Only division nodes are counted; nodes of other kinds are left alone.
 				if (currentdivision.NodeType == TreeListNode.TreeListNodeType.Normal)
 				{
-					tempint = 0;
-					tempint = totalitems - currentitemcnt;
+					itemsleft = totalitems - currentitemcnt;
 					// We need to do nothing here, because we are still displaying everything we need to.
-					if (tempint >= currentdivision.Nodes.Count)
+					if (itemsleft >= currentdivision.Nodes.Count)
 					{
 						currentitemcnt += currentdivision.Nodes.Count;
 					}
 						// There are too many items here, and we don't need to display the division line.
 						// So remove it.
-					else if (tempint <= 0)
+					else if (itemsleft <= 0)
 					{
 						// A division that starts at or past the end is removed whole. Its count is still
 						// added so that later divisions are also removed.
@@ -232,10 +231,10 @@ namespace vsedebug
 						parentnode.Nodes.Remove(currentdivision);
 					}
 						// There are too many items here, so remove the excess.
-					else if (tempint < currentdivision.Nodes.Count)
+					else if (itemsleft < currentdivision.Nodes.Count)
 					{
 						currentitemcnt += currentdivision.Nodes.Count;
-						numremove = currentdivision.Nodes.Count - tempint;
+						numremove = currentdivision.Nodes.Count - itemsleft;
 						for (int i=0; i<numremove; i++)
 						{
 							currentdivision.Nodes.RemoveAt(currentdivision.Nodes.Count-1);

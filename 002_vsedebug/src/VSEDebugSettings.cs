@@ -390,11 +390,11 @@ namespace vsedebug
 		/// </summary>
 		private void FontButton_Click(object sender, System.EventArgs e)
 		{
-			FontDialog temp=new FontDialog();
-			temp.Font=DFont;
-			if(temp.ShowDialog()==DialogResult.OK)
+			FontDialog fontdialog=new FontDialog();
+			fontdialog.Font=DFont;
+			if(fontdialog.ShowDialog()==DialogResult.OK)
 			{
-				DFont=temp.Font;
+				DFont=fontdialog.Font;
 				// The tree takes the font only on the first run-mode entry after design mode, so a
 				// change made mid-session waits for a restart.
 				if(VSEUtil.VSDebugger.CurrentMode!=EnvDTE.dbgDebugMode.dbgDesignMode)

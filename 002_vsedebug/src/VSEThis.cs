@@ -199,7 +199,7 @@ namespace vsedebug
 		/// This runs on a thread-pool thread of System.Threading.Timer, and it only refreshes while
 		/// the debugger is paused, on the control's own thread.
 		/// </summary>
-		public void OnTimerElapsed(object senders)
+		public void OnTimerElapsed(object sender)
 		{
 			if(VSEUtil.VSDebugger.CurrentMode == dbgDebugMode.dbgBreakMode)
 			{
