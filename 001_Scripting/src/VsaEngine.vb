@@ -56,12 +56,10 @@ Public Class VsaScriptHost
             ' The module type is named after the root namespace and sits inside it, e.g. namespace
             ' "Scripts" gives "Scripts.Scripts".
             Dim moduleName As String = myEngine.RootNamespace + "." + myEngine.RootNamespace
-            Dim procs As MethodInfo()
             ' Passing True makes GetType throw when the type is missing, and it matches the name
             ' without regard to case.
             Dim mymodule As Type = myEngine.Assembly.GetType(moduleName, True, True)
-            procs = mymodule.GetMethods(BindingFlags.Public Or BindingFlags.Static)
-            Return procs
+            Return mymodule.GetMethods(BindingFlags.Public Or BindingFlags.Static)
         End Get
     End Property
 
@@ -226,8 +224,7 @@ Public Class VsaScriptHost
                 Case "JScript", "JScript.NET"
                     myEngine = New Microsoft.JScript.Vsa.VsaEngine()
                 Case Else
-                    Dim ex As New Exception("Unknown Engine")
-                    Throw (ex)
+                    Throw New Exception("Unknown Engine")
             End Select
         Catch ex As Exception
             Throw
