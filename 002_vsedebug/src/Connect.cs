@@ -2,7 +2,7 @@ using System;
 using Microsoft.Office.Core;
 using EnvDTE;
 using SynapticEffect.Forms;
-using System. Runtime. InteropServices ;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using Extensibility;
 
