@@ -11,7 +11,7 @@ using System.ComponentModel;
 namespace vsedebug
 {
 	/// <summary>
-	/// Summary description for AutosControl.
+	/// Tool-window control that shows the autos tree.
 	/// </summary>
 	public class VSEAutos : System.Windows.Forms.UserControl
 	{
