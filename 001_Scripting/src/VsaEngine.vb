@@ -217,18 +217,14 @@ Public Class VsaScriptHost
         End Try
     End Sub
     Private Sub createEngine()
-        Try
-            Select Case Language
-                Case "VB", "Visual Basic"
-                    myEngine = New Microsoft.VisualBasic.Vsa.VsaEngine()
-                Case "JScript", "JScript.NET"
-                    myEngine = New Microsoft.JScript.Vsa.VsaEngine()
-                Case Else
-                    Throw New Exception("Unknown Engine")
-            End Select
-        Catch ex As Exception
-            Throw
-        End Try
+        Select Case Language
+            Case "VB", "Visual Basic"
+                myEngine = New Microsoft.VisualBasic.Vsa.VsaEngine()
+            Case "JScript", "JScript.NET"
+                myEngine = New Microsoft.JScript.Vsa.VsaEngine()
+            Case Else
+                Throw New Exception("Unknown Engine")
+        End Select
     End Sub
     Private Sub setupImports(ByVal Type As String)
         If Language = "VB" Or Language = "Visual Basic" Then
